@@ -20,7 +20,7 @@ Public Class SiteFixture
         Dim Source As String = Path.Combine(Repo, "src")
         For Each Name As String In Directory.GetFiles(Source, "*", SearchOption.AllDirectories)
             Dim Relative As String = Path.GetRelativePath(Source, Name)
-            If Relative.StartsWith("obj") OrElse Relative.StartsWith("App_Data") Then Continue For
+            If Relative.StartsWith("obj" & Path.DirectorySeparatorChar) OrElse Relative.StartsWith("App_Data" & Path.DirectorySeparatorChar) Then Continue For
             Directory.CreateDirectory(Path.GetDirectoryName(Path.Combine(Root, Relative)))
             File.Copy(Name, Path.Combine(Root, Relative))
         Next
