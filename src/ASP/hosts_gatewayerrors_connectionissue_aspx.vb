@@ -8,11 +8,11 @@ Namespace ASP
         Inherits Global.hosts_gatewayerrors_connectionissue
 
         ''' <summary>
-        ''' Shared by all instances. The first constructor call fills fileDependencies, and later
-        ''' calls reuse it.
+        ''' Shared by all instances. The first constructor call fills wrappedFileDependencies, and
+        ''' later calls reuse it.
         ''' </summary>
         Private Shared initialized As Boolean
-        Private Shared fileDependencies As Object
+        Private Shared wrappedFileDependencies As Object
 
         <System.Diagnostics.DebuggerNonUserCode()>
         Public Sub New()
@@ -24,7 +24,7 @@ Namespace ASP
                 dependencies(1) = "~/hosts/gatewayerrors/connectionissue.aspx.vb"
                 ' Added to every request in FrameworkInitialize through
                 ' AddWrappedFileDependencies.
-                fileDependencies = GetWrappedFileDependencies(dependencies)
+                wrappedFileDependencies = GetWrappedFileDependencies(dependencies)
                 initialized = True
             End If
             ' Seconds, and only enforced when debug compilation is off. 30000000 seconds is about
@@ -275,7 +275,7 @@ Namespace ASP
             ' attached.
             MyBase.FrameworkInitialize()
             BuildControlTree(Me)
-            AddWrappedFileDependencies(fileDependencies)
+            AddWrappedFileDependencies(wrappedFileDependencies)
             ' This marks the request collections for validation when they are read. The
             ' Request.QueryString("Error") read in Page_Load is checked then, and markup-like
             ' input raises HttpRequestValidationException.
