@@ -44,8 +44,7 @@ Namespace ASP
 
         <System.Diagnostics.DebuggerNonUserCode()>
         Private Function BuildDocumentStart() As LiteralControl
-            Dim literal As New LiteralControl(vbCrLf & vbCrLf & "<!DOCTYPE html>" & vbCrLf & vbCrLf & "<html xmlns=""http://www.w3.org/1999/xhtml"">" & vbCrLf)
-            Return literal
+            Return New LiteralControl(vbCrLf & vbCrLf & "<!DOCTYPE html>" & vbCrLf & vbCrLf & "<html xmlns=""http://www.w3.org/1999/xhtml"">" & vbCrLf)
         End Function
 
         <System.Diagnostics.DebuggerNonUserCode()>
@@ -62,8 +61,7 @@ Namespace ASP
         <System.Diagnostics.DebuggerNonUserCode()>
         Private Function BuildTitle() As HtmlTitle
             ' The title has no text, so the browser gets an empty title element.
-            Dim title As New HtmlTitle()
-            Return title
+            Return New HtmlTitle()
         End Function
 
         <System.Diagnostics.DebuggerNonUserCode()>
@@ -80,28 +78,24 @@ Namespace ASP
 
         <System.Diagnostics.DebuggerNonUserCode()>
         Private Function BuildBodyStart() As LiteralControl
-            Dim literal As New LiteralControl(vbCrLf & "<body>" & vbCrLf & "    ")
-            Return literal
+            Return New LiteralControl(vbCrLf & "<body>" & vbCrLf & "    ")
         End Function
 
         <System.Diagnostics.DebuggerNonUserCode()>
         Private Function BuildFormStart() As LiteralControl
-            Dim literal As New LiteralControl(vbCrLf & "    ")
-            Return literal
+            Return New LiteralControl(vbCrLf & "    ")
         End Function
 
         <System.Diagnostics.DebuggerNonUserCode()>
         Private Function BuildContainerStart() As LiteralControl
             ' Opens three divs. The homePageTitle div is closed in BuildTitleEnd, and the other
             ' two are closed in BuildContainerEnd.
-            Dim literal As New LiteralControl(vbCrLf & "        <div id=""innerPageContainer"" class=""innerPageContainer"" style=""overflow: visible;"">" & vbCrLf & "            <div id=""paddingContainer"" class=""paddingContainer"">" & vbCrLf & vbCrLf & "                    <div class=""homePageTitle"" style=""padding-right: 15px;"">")
-            Return literal
+            Return New LiteralControl(vbCrLf & "        <div id=""innerPageContainer"" class=""innerPageContainer"" style=""overflow: visible;"">" & vbCrLf & "            <div id=""paddingContainer"" class=""paddingContainer"">" & vbCrLf & vbCrLf & "                    <div class=""homePageTitle"" style=""padding-right: 15px;"">")
         End Function
 
         <System.Diagnostics.DebuggerNonUserCode()>
         Private Function BuildTitleText() As LiteralControl
-            Dim literal As New LiteralControl("Web Proxy Gateway Connection Issue")
-            Return literal
+            Return New LiteralControl("Web Proxy Gateway Connection Issue")
         End Function
 
         <System.Diagnostics.DebuggerNonUserCode()>
@@ -121,8 +115,7 @@ Namespace ASP
 
         <System.Diagnostics.DebuggerNonUserCode()>
         Private Function BuildTitleEnd() As LiteralControl
-            Dim literal As New LiteralControl("</div>" & vbCrLf & "           " & vbCrLf & "                    ")
-            Return literal
+            Return New LiteralControl("</div>" & vbCrLf & "           " & vbCrLf & "                    ")
         End Function
 
         <System.Diagnostics.DebuggerNonUserCode()>
@@ -139,7 +132,7 @@ Namespace ASP
         Private Function BuildSuggestionsText() As LiteralControl
             ' The text ends inside an open list item. The SSL link and the ".</li>" at the start
             ' of BuildContainerEnd complete it, so these three pieces must stay adjacent.
-            Dim literal As New LiteralControl(" " & vbCrLf &
+            Return New LiteralControl(" " & vbCrLf &
                 "                    There appears to be an issue connecting to the Gateway of the Remote Session Launcher Web Proxy." & vbCrLf &
                 "                <br /><br />" & vbCrLf &
                 "                To help troubleshoot this issue, please refer to the following suggestions:<br />" & vbCrLf &
@@ -147,13 +140,11 @@ Namespace ASP
                 "                    <li>If you are yet to follow the provided instructions for initial configuration of the Gateway, please refer to <strong>KB Article 'Configure Browser Based Remote Session Launcher Gateway'</strong> in the User Manual for instructions on how to do this (in the Help Menu)</li>" & vbCrLf &
                 "                    <li>Check the suggestions in the <strong>KB Article 'Troubleshooting Browser Based Remote Session Launcher Gateway Connection Issues'</strong> in the User Manual</li>" & vbCrLf &
                 "                    <li>To test if this issue is caused by a non-trusted SSL Certificate, please click on the following link and see if the page loads without any errors or warnings from your browser - ")
-            Return literal
         End Function
 
         <System.Diagnostics.DebuggerNonUserCode()>
         Private Function BuildSSLTestLinkText() As LiteralControl
-            Dim literal As New LiteralControl("Gateway SSL Certificate Test")
-            Return literal
+            Return New LiteralControl("Gateway SSL Certificate Test")
         End Function
 
         <System.Diagnostics.DebuggerNonUserCode()>
@@ -175,13 +166,12 @@ Namespace ASP
 
         <System.Diagnostics.DebuggerNonUserCode()>
         Private Function BuildContainerEnd() As LiteralControl
-            Dim literal As New LiteralControl(".</li>                        " & vbCrLf &
+            Return New LiteralControl(".</li>                        " & vbCrLf &
                 "                    <li>Please review any logged errors on the screen Administration -> Passwordstate Administration -> Error Console</li>                     " & vbCrLf &
                 "                </ul>" & vbCrLf &
                 "            </div>" & vbCrLf &
                 "            </div>" & vbCrLf &
                 "        ")
-            Return literal
         End Function
 
         <System.Diagnostics.DebuggerNonUserCode()>
@@ -219,8 +209,7 @@ Namespace ASP
 
         <System.Diagnostics.DebuggerNonUserCode()>
         Private Function BuildFormEnd() As LiteralControl
-            Dim literal As New LiteralControl(vbCrLf & "    ")
-            Return literal
+            Return New LiteralControl(vbCrLf & "    ")
         End Function
 
         <System.Diagnostics.DebuggerNonUserCode()>
@@ -242,8 +231,7 @@ Namespace ASP
 
         <System.Diagnostics.DebuggerNonUserCode()>
         Private Function BuildDocumentEnd() As LiteralControl
-            Dim literal As New LiteralControl(vbCrLf & "</body>" & vbCrLf & "</html>" & vbCrLf)
-            Return literal
+            Return New LiteralControl(vbCrLf & "</body>" & vbCrLf & "</html>" & vbCrLf)
         End Function
 
         <System.Diagnostics.DebuggerNonUserCode()>
